@@ -38,7 +38,7 @@ Public Class DORLETOR_LicenseWizard
         ' Default SubFolder
         subFolder = parts(2)
         '   SharedAppPathPartial
-        vendorKeyPath = "Software\" & vendorName
+        vendorKeyPath = "HKEY_CURRENT_USER\Software\" & vendorName
         productKeyPath = vendorKeyPath & "\" & appProductName
         settingsKeyPath = productKeyPath & "\" & subFolder
         settingsFile = System.IO.Path.Combine(appFolder, appProductName & "\" & subFolder & "\QLM.config")
