@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Security.Cryptography
-Imports Microsoft.Win32
 Imports QlmLicenseLib
 Imports Xunit
 

@@ -1,8 +1,5 @@
 ' Stand-in for the QLM licensing library (QlmLicenseLib), which no registry serves here: only the members that the
 ' program calls. Its licence server refuses every key, so no licence is ever valid and no feature is enabled.
-Imports Microsoft.Win32
-Imports System.IO
-Imports System.Xml
 
 Public Enum ELicenseBinding
     None = 0
