@@ -6,6 +6,7 @@ Public Class LicenseWizardTests
     Private Const Settings As String = "<settings><ServerHostName>localhost</ServerHostName><ServerPort>80</ServerPort><DistributionPath>Updates</DistributionPath></settings>"
     Private ReadOnly vendor As String = "TeldeDexTest" & Guid.NewGuid.ToString("N")
     Private ReadOnly programFolder As String = Path.Combine(Path.GetTempPath, vendor)
+    Private ReadOnly settingsKey As String = "Software\" & vendor & "\DORLETOR\Settings"
 
     ' Gives the form's validator to a test: the form is never shown, so its Load handler does not end the test run.
     Private Class WizardProbe
@@ -26,7 +27,7 @@ Public Class LicenseWizardTests
         Next
         File.WriteAllText(Path.Combine(programFolder, "DORLETORConfig.ini"), vendor & "|DORLETOR|Settings")
         File.WriteAllText(Path.Combine(programFolder, "DORLETOR", "Settings", "QLM.config"), settingsText)
-        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\" & vendor & "\DORLETOR\Settings")
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(settingsKey)
             For Each value In values
                 key.SetValue(value.Key, value.Value)
             Next
@@ -51,7 +52,7 @@ Public Class LicenseWizardTests
     End Sub
 
     Private Function ReadValue(ByVal name As String) As Object
-        Return Registry.GetValue("HKEY_CURRENT_USER\Software\" & vendor & "\DORLETOR\Settings", name, Nothing)
+        Return Registry.GetValue("HKEY_CURRENT_USER\" & settingsKey, name, Nothing)
     End Function
 
     <Fact>
