@@ -156,12 +156,12 @@ Public Class DORLETOR_LicenseWizard
     ' the interface that is provided through the AppActivation wizard.
     Private Function LaunchActivationWizard() As Integer
         Dim msg As String = String.Empty
-        Dim adminappname As String = CStr(Registry.GetValue(settingsKeyPath, "AdminPath", Nothing))
+        Dim adminPath As String = CStr(Registry.GetValue(settingsKeyPath, "AdminPath", Nothing))
         If Validator.QlmLicenseObject.ValidateSettingsFile(settingsFile, msg) Then
             ' Launch the wizard in order to prompt for the product key to validate or to activate the instance if necessary.
             Dim strargs As String = String.Format("/T:2 /D:{0}", settingsFile)
 			
-            Validator.QlmLicenseObject.LaunchProcess(adminappname & "BrandInstallTool.exe", strargs, True, False)
+            Validator.QlmLicenseObject.LaunchProcess(adminPath & "BrandInstallTool.exe", strargs, True, False)
             Return 0
         Else
             ' Please make sure that the ServerHostName, ServerPort and DistributionPath parameters are defined in the settings file (e.g. QLM.config).
